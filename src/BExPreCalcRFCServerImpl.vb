@@ -25,5 +25,15 @@ Namespace Global.BExPreCalcRFCServer
         Private Sub TraceConnectionError(ByVal iServer As SAP.Connector.SAPServer, ByVal iMessage As String)
             RaiseEvent TraceStepEvent(Me, 618, "E", iMessage, New String() {pInstanceName})
         End Sub
+
+        Public Sub ClearLog()
+            RaiseEvent TraceStepEvent(Me, 619, "I", "ClearLog called", New String() {pInstanceName})
+            RaiseEvent ClearLogEvent()
+        End Sub
+
+        Public Sub StopServer()
+            RaiseEvent TraceStepEvent(Me, 619, "I", "StopServer called", New String() {pInstanceName})
+            RaiseEvent StopHost(Me)
+        End Sub
     End Class
 End Namespace

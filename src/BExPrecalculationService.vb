@@ -231,7 +231,7 @@ Public Class BExPrecalculationService
         pTracelist.Flush()
         Trace.Listeners.Add(pTracelist)
         Trace.AutoFlush = True
-        Trace.Write("I,615,Trace File refreshed " & gettimestring() & "," & gettimestring())
+        Trace.WriteLine("I,615,Trace File refreshed " & gettimestring() & "," & gettimestring())
 
     End Sub
     Private Sub FlushTraceFromServer() Handles pRfcServerController.ClearLogEvent

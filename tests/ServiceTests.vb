@@ -121,6 +121,28 @@ Public Class ServiceTests
         Assert.Contains(lLog.Entries.Cast(Of EventLogEntry)(), Function(e) e.EntryType = EventLogEntryType.Error AndAlso e.Message.StartsWith("E,618,"))
     End Sub
 
+    <Fact>
+    Public Sub ClearLogFromTheGatewayRefreshesTheTrace()
+        Configure("test4", "PROG4", GatewayPort())
+        pService.Start()
+        Assert.Equal("OK", Accept().CallFunction("ClearLog"))
+        pService.StopService()
+        Dim lLines As String() = TraceLines()
+        Assert.StartsWith("I,615,", lLines(0))
+        Assert.StartsWith("I,614,", lLines(1))
+    End Sub
+
+    <Fact>
+    Public Sub StopServerStopsOnlyTheController()
+        Configure("test5", "PROG5", "sapgw" & (CInt(GatewayPort()) - 3300).ToString())
+        pService.Start()
+        Dim lController As Registration = Accept()
+        Dim lServer As Registration = Accept()
+        Assert.Equal("OK", lController.CallFunction("StopServer"))
+        Assert.Null(lController.pReader.ReadLine())
+        Assert.Equal("OK", lServer.CallFunction("ClearLog"))
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         pService.StopService()
         Trace.Listeners.Clear()
