@@ -100,6 +100,7 @@ Public Class SAPServer
     ' From inside a call the answer is still sent; the serving loop closes the connection after it.
     Public Sub [Stop]()
         pStopped = True
-        If pClient IsNot Nothing AndAlso Threading.Thread.CurrentThread IsNot pThread Then pClient.Close()
+        Dim lClient As TcpClient = pClient
+        If lClient IsNot Nothing AndAlso Threading.Thread.CurrentThread IsNot pThread Then lClient.Close()
     End Sub
 End Class
