@@ -44,7 +44,7 @@ Public Class SAPServer
         pThread.Start()
     End Sub
 
-    Private Function Connect() As Boolean
+    Private Sub Connect()
         Try
             ' sapgwNN is port 33NN; a plain number is the port itself.
             Dim lPort As Integer = If(pGatewayService.StartsWith("sapgw"), 3300 + CInt(Mid(pGatewayService, 6)), CInt(pGatewayService))
@@ -53,12 +53,10 @@ Public Class SAPServer
             lWriter.WriteLine(pProgramID)
             lWriter.Flush()
             pClient = lClient
-            Return True
         Catch ex As Exception
             RaiseEvent ConnectionError(Me, "Gateway " & pGatewayHost & " " & pGatewayService & ": " & ex.Message)
-            Return False
         End Try
-    End Function
+    End Sub
 
     Private Sub Serve()
         Do Until pStopped
