@@ -75,7 +75,7 @@ Public Class BExPrecalculationService
         Try
             ' Creating the key first means the OpenSubKey below finds it on a new machine; a
             ' failed create is ignored and the open is tried anyway.
-            Registry.ClassesRoot.CreateSubKey("SAP.BusinessExplorer.Analyzer\BW_PRECALC")
+            Registry.ClassesRoot.CreateSubKey("SAP.BusinessExplorer.Analyzer\BW_PRECALC").Close()
         Catch ex As Exception
 
         End Try
@@ -92,10 +92,11 @@ Public Class BExPrecalculationService
         pTracelist = New TextWriterTraceListener(pTraceFilename)
         Trace.Listeners.Add(pTracelist)
         Try
-            Registry.ClassesRoot.CreateSubKey("SAP.BusinessExplorer.Analyzer\BW_PRECALC\Servers")
+            Registry.ClassesRoot.CreateSubKey("SAP.BusinessExplorer.Analyzer\BW_PRECALC\Servers").Close()
         Catch ex As Exception
 
         End Try
+        lRegBEXKey?.Close()
         lRegBEXKey = Registry.ClassesRoot.OpenSubKey("SAP.BusinessExplorer.Analyzer\BW_PRECALC\Servers")
 
         Trace.AutoFlush = True
@@ -117,6 +118,7 @@ Public Class BExPrecalculationService
             lprogid = lRegInstance.GetValue("PROGID", "")
             lgwhost = lRegInstance.GetValue("GWHOST", "")
             lservice = lRegInstance.GetValue("GWSERVICE", "")
+            lRegInstance.Close()
 
             lClips(0) = "-a" & lprogid
             lClips(1) = "-g" & lgwhost
@@ -126,8 +128,7 @@ Public Class BExPrecalculationService
             Trace.WriteLine("lgwhost - " & lgwhost)
             Trace.WriteLine("lgwservice - " & lservice)
 
-            ' This field is reassigned on every pass, and its Handles clauses follow the new
-            ' object, so StopHost is wired only to the last controller.
+            ' This field is reassigned on every pass, so StopHost is wired to each controller here.
             pRfcServerController = New BExPreCalcRFCServerImpl(lClips, pHost)
             pRfcServerController.pInstanceName = "CONTROLLER"
             pRfcServerController.AddHandlers()
@@ -139,6 +140,7 @@ Public Class BExPrecalculationService
             AddHandler pRfcServerController.TraceStepEvent, AddressOf Me.pRfcServer_TraceStepEvent
             ' ClearLogEvent deletes and recreates the trace file through flushTrace.
             AddHandler pRfcServerController.ClearLogEvent, AddressOf Me.flushTrace
+            AddHandler pRfcServerController.StopHost, AddressOf Me.StopInstance
             Try
                 pRfcServer1 = New BExPreCalcRFCServerImpl(lClips, pHost)
                 pRfcServer1.AddHandlers()
@@ -146,10 +148,12 @@ Public Class BExPrecalculationService
                 AddHandler pRfcServer1.ClearLogEvent, AddressOf Me.flushTrace
                 pRfcServer1.pInstanceName = lInstance
                 pRfcServer1 = New BExPreCalcRFCServerImpl(lClips, pHost)
+                pRfcServer1.AddHandlers()
                 pRfcServer1.pInstanceName = lInstance
                 AddHandler pRfcServer1.TraceStepEvent, AddressOf Me.pRfcServer_TraceStepEvent
                 AddHandler pRfcServer1.ClearLogEvent, AddressOf Me.flushTrace
                 pRfcServer1 = New BExPreCalcRFCServerImpl(lClips, pHost)
+                pRfcServer1.AddHandlers()
                 pRfcServer1.pInstanceName = lInstance
                 AddHandler pRfcServer1.TraceStepEvent, AddressOf Me.pRfcServer_TraceStepEvent
                 AddHandler pRfcServer1.ClearLogEvent, AddressOf Me.flushTrace
@@ -159,6 +163,7 @@ Public Class BExPrecalculationService
                 Trace.WriteLine("E,617,Error initializing Event Queue:" & ex.Message)
             End Try
         Next
+        lRegBEXKey.Close()
         Trace.WriteLine("I,613,All Instances initialized Host started")
         ' Every server is built with the same host, which is started once after the loop.
         pHost.Start()
@@ -183,10 +188,10 @@ Public Class BExPrecalculationService
             Case 129
                 flushTrace()
             Case 130
-                MsgBox("hat geklappt")
+                pEvtenlog.WriteEntry("hat geklappt", EventLogEntryType.Information)
         End Select
     End Sub
-    Private Sub StopInstance(ByVal iInstance As BExPreCalcRFCServer.BExPreCalcRFCServerImpl) Handles pRfcServerController.StopHost
+    Private Sub StopInstance(ByVal iInstance As BExPreCalcRFCServer.BExPreCalcRFCServerImpl)
         iInstance.Stop()
     End Sub
     Private Sub pRfcServer_TraceStepEvent(ByVal iINstance As BExPreCalcRFCServer.BExPreCalcRFCServerImpl, _

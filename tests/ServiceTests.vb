@@ -117,6 +117,7 @@ Public Class ServiceTests
         Configure("test3", "PROG3", GatewayPort())
         pService.Start()
         Assert.Contains(TraceLines(), Function(l) l.StartsWith("E,618,") AndAlso l.EndsWith(",CONTROLLER"))
+        Assert.Equal(3, TraceLines().Count(Function(l) l.StartsWith("E,618,") AndAlso l.EndsWith(",test3")))
         Dim lLog As New EventLog("Application")
         Assert.Contains(lLog.Entries.Cast(Of EventLogEntry)(), Function(e) e.EntryType = EventLogEntryType.Error AndAlso e.Message.StartsWith("E,618,"))
     End Sub
@@ -133,14 +134,20 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub StopServerStopsOnlyTheController()
+    Public Sub StopServerStopsOnlyTheControllersOfEachConfiguration()
         Configure("test5", "PROG5", "sapgw" & (CInt(GatewayPort()) - 3300).ToString())
+        Configure("test6", "PROG6", GatewayPort())
         pService.Start()
-        Dim lController As Registration = Accept()
-        Dim lServer As Registration = Accept()
-        Assert.Equal("OK", lController.CallFunction("StopServer"))
-        Assert.Null(lController.pReader.ReadLine())
-        Assert.Equal("OK", lServer.CallFunction("ClearLog"))
+        Dim lRegistrations As New List(Of Registration)
+        For lcount As Integer = 1 To 8
+            lRegistrations.Add(Accept())
+        Next
+        For Each lProgramID As String In {"PROG5", "PROG6"}
+            Dim lController As Registration = lRegistrations.First(Function(r) r.pProgramID = lProgramID)
+            Assert.Equal("OK", lController.CallFunction("StopServer"))
+            Assert.Null(lController.pReader.ReadLine())
+            Assert.Equal("OK", lRegistrations.Last(Function(r) r.pProgramID = lProgramID).CallFunction("ClearLog"))
+        Next
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
