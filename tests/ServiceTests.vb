@@ -83,10 +83,7 @@ Public Class ServiceTests
         Configure("test1", "PROG1", GatewayPort())
         Configure("test2", "PROG2", GatewayPort())
         pService.Start()
-        Dim lRegistrations As New List(Of Registration)
-        For lcount As Integer = 1 To 8
-            lRegistrations.Add(Accept())
-        Next
+        Dim lRegistrations As List(Of Registration) = Enumerable.Range(1, 8).Select(Function(i) Accept()).ToList()
         Assert.Equal(4, lRegistrations.Where(Function(r) r.pProgramID = "PROG1").Count())
         Assert.Equal(4, lRegistrations.Where(Function(r) r.pProgramID = "PROG2").Count())
         Dim lLines As String() = TraceLines()
@@ -116,8 +113,9 @@ Public Class ServiceTests
         pGateway.Stop()
         Configure("test3", "PROG3", GatewayPort())
         pService.Start()
-        Assert.Contains(TraceLines(), Function(l) l.StartsWith("E,618,") AndAlso l.EndsWith(",CONTROLLER"))
-        Assert.Equal(3, TraceLines().Count(Function(l) l.StartsWith("E,618,") AndAlso l.EndsWith(",test3")))
+        Dim lLines As String() = TraceLines()
+        Assert.Contains(lLines, Function(l) l.StartsWith("E,618,") AndAlso l.EndsWith(",CONTROLLER"))
+        Assert.Equal(3, lLines.Count(Function(l) l.StartsWith("E,618,") AndAlso l.EndsWith(",test3")))
         Dim lLog As New EventLog("Application")
         Assert.Contains(lLog.Entries.Cast(Of EventLogEntry)(), Function(e) e.EntryType = EventLogEntryType.Error AndAlso e.Message.StartsWith("E,618,"))
     End Sub
@@ -138,10 +136,7 @@ Public Class ServiceTests
         Configure("test5", "PROG5", "sapgw" & (CInt(GatewayPort()) - 3300).ToString())
         Configure("test6", "PROG6", GatewayPort())
         pService.Start()
-        Dim lRegistrations As New List(Of Registration)
-        For lcount As Integer = 1 To 8
-            lRegistrations.Add(Accept())
-        Next
+        Dim lRegistrations As List(Of Registration) = Enumerable.Range(1, 8).Select(Function(i) Accept()).ToList()
         For Each lProgramID As String In {"PROG5", "PROG6"}
             Dim lController As Registration = lRegistrations.First(Function(r) r.pProgramID = lProgramID)
             Assert.Equal("OK", lController.CallFunction("StopServer"))
