@@ -16,7 +16,7 @@ Public Class BExPrecalculationService
         ' Fügen Sie Initialisierungscode nach dem Aufruf von InitializeComponent hinzu
 
     End Sub
-    Private pEvtenlog As New EventLog
+    Private pEventLog As New EventLog
 
     'UserService überschreibt den Löschvorgang der Komponentenliste, um die Komponenten aufzuräumen.
     Protected Overloads Overrides Sub Dispose(ByVal disposing As Boolean)
@@ -54,7 +54,7 @@ Public Class BExPrecalculationService
     Private pHost As SAPServerHost
     Private pTracelist As TextWriterTraceListener
     Private pTraceFilename As String
-    Private pIntances As Integer = 1
+    Private pInstances As Integer = 1
     Private WithEvents pEventClass As New com.sap.bi.et.precalculation.BExPrecInstance.BExPrecEvents
     ' Hinweis: Die folgende Prozedur ist für den Komponenten-Designer erforderlich
     ' Sie kann mit dem Komponenten-Designer bearbeitet werden.
@@ -82,7 +82,7 @@ Public Class BExPrecalculationService
         Dim lRegBEXKey As Microsoft.Win32.RegistryKey = Registry.ClassesRoot.OpenSubKey("SAP.BusinessExplorer.Analyzer\BW_PRECALC")
 
         Dim lcount As Integer = 0
-        pEvtenlog.Source = "SAP BW Precalcultion Service"
+        pEventLog.Source = "SAP BW Precalcultion Service"
         pHost = New SAPServerHost
         ' The path follows the TEMP variable of the account the service runs under.
         pTraceFilename = System.Environment.GetEnvironmentVariable("TEMP") & "\BExPrecalcLog.txt"
@@ -133,7 +133,7 @@ Public Class BExPrecalculationService
             pRfcServerController.pInstanceName = "CONTROLLER"
             pRfcServerController.AddHandlers()
             Try
-                pEvtenlog.WriteEntry(lInstance & ": Parameters PROGID:" & lprogid & " GWHOST:" & lgwhost & " GWSERVICE: " & lservice, EventLogEntryType.Information)
+                pEventLog.WriteEntry(lInstance & ": Parameters PROGID:" & lprogid & " GWHOST:" & lgwhost & " GWSERVICE: " & lservice, EventLogEntryType.Information)
             Catch
             End Try
 
@@ -188,13 +188,13 @@ Public Class BExPrecalculationService
             Case 129
                 flushTrace()
             Case 130
-                pEvtenlog.WriteEntry("hat geklappt", EventLogEntryType.Information)
+                pEventLog.WriteEntry("hat geklappt", EventLogEntryType.Information)
         End Select
     End Sub
     Private Sub StopInstance(ByVal iInstance As BExPreCalcRFCServer.BExPreCalcRFCServerImpl)
         iInstance.Stop()
     End Sub
-    Private Sub pRfcServer_TraceStepEvent(ByVal iINstance As BExPreCalcRFCServer.BExPreCalcRFCServerImpl, _
+    Private Sub pRfcServer_TraceStepEvent(ByVal iInstance As BExPreCalcRFCServer.BExPreCalcRFCServerImpl, _
                                         ByVal Messagenr As Integer, _
                                         ByVal [Class] As String, ByVal Message As String, _
                                         ByVal Params() As String)
