@@ -81,7 +81,6 @@ Public Class BExPrecalculationService
         End Try
         Dim lRegBEXKey As Microsoft.Win32.RegistryKey = Registry.ClassesRoot.OpenSubKey("SAP.BusinessExplorer.Analyzer\BW_PRECALC")
 
-        Dim lcount As Integer = 0
         pEventLog.Source = "SAP BW Precalcultion Service"
         pHost = New SAPServerHost
         ' The path follows the TEMP variable of the account the service runs under.
@@ -157,7 +156,6 @@ Public Class BExPrecalculationService
                 pRfcServer1.pInstanceName = lInstance
                 AddHandler pRfcServer1.TraceStepEvent, AddressOf Me.pRfcServer_TraceStepEvent
                 AddHandler pRfcServer1.ClearLogEvent, AddressOf Me.flushTrace
-                Dim lStarted As Boolean = False
                 Trace.WriteLine("I,612,try to initialize Event Queue")
             Catch ex As Exception
                 Trace.WriteLine("E,617,Error initializing Event Queue:" & ex.Message)
@@ -216,7 +214,7 @@ Public Class BExPrecalculationService
                     ' Only class E reaches the event log, with the message number as event ID and
                     ' category 1. An ID outside 0 to 65535 makes WriteEntry throw, which is caught
                     ' here.
-                    System.Diagnostics.EventLog.WriteEntry("SAP BW Precalcultion Service", [Class] & "," & Messagenr & "," & Message & lParams, EventLogEntryType.Error, CInt(Messagenr), 1)
+                    System.Diagnostics.EventLog.WriteEntry("SAP BW Precalcultion Service", [Class] & "," & Messagenr & "," & Message & lParams, EventLogEntryType.Error, Messagenr, 1)
 
                 Catch ex As Exception
                     'nothing
